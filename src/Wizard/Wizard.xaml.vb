@@ -266,6 +266,9 @@ Public Class Wizard
     Private Sub PoolPasswordChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Setup.Application.PoolPassword = PoolPassword.Password
     End Sub
+    Private Sub ProxyPasswordChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Setup.Application.ProxyPassword = ProxyPassword.Password
+    End Sub
     Private Sub NavigateLink(ByVal sender As Object, ByVal e As Navigation.RequestNavigateEventArgs)
         ' In .NET Framework, Process.Start uses the shell by default, so the URL opens in the
         ' default handler.
