@@ -15,9 +15,11 @@ Public Class WebAppTests
         Using iis As New IisFolder()
             Dim folder = iis.AppFolder("pd", IisFolder.Pddb("Data Source=.;Initial Catalog=x"), IisFolder.AuthType("Local"))
 
+            Dim database As New DatabaseInstaller(Nothing) With {.Server = "SQL01", .Database = "pd"}
+
             WebAppPool.Create("pd")
             WebAppPool.Create("pd-user", "CORP\svc", "secret")
-            WebApp.Create(IisFolder.SITE, "pd", folder, "pd", CONSTR)
+            WebApp.Create(IisFolder.SITE, "pd", folder, "pd", database.GetConnectionString())
 
             Dim app = iis.ReadApp("/pd")
             Assert.True(app.IsValid)
