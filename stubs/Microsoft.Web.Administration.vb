@@ -50,15 +50,18 @@ Namespace Microsoft.Web.Administration
         ''' missing; an empty one is written only with a change of the file.
         ''' </summary>
         Friend Function Section(sectionPath As String) As XElement
-            Dim element As XElement = Document.Root
-            For Each name In sectionPath.Split("/"c)
-                Dim child = element.Element(name)
-                If child Is Nothing Then
-                    child = New XElement(name)
-                    element.Add(child)
-                End If
-                element = child
-            Next
+            Return sectionPath.Split("/"c).Aggregate(Document.Root, AddressOf Child)
+        End Function
+
+        ''' <summary>
+        ''' The child element of that name, made when missing.
+        ''' </summary>
+        Friend Shared Function Child(parent As XElement, name As String) As XElement
+            Dim element = parent.Element(name)
+            If element Is Nothing Then
+                element = New XElement(name)
+                parent.Add(element)
+            End If
             Return element
         End Function
 
@@ -239,6 +242,8 @@ Namespace Microsoft.Web.Administration
     Public NotInheritable Class ServerManager
         Implements IDisposable
 
+        Friend Const POOLS As String = "system.applicationHost/applicationPools"
+
         Private ReadOnly AppHost As ConfigFile
         Private ReadOnly WebConfigs As New Dictionary(Of String, ConfigFile)(StringComparer.OrdinalIgnoreCase)
 
@@ -256,7 +261,7 @@ Namespace Microsoft.Web.Administration
 
         Public ReadOnly Property ApplicationPools As ApplicationPoolCollection
             Get
-                Return New ApplicationPoolCollection(AppHost.Section("system.applicationHost/applicationPools"), AppHost)
+                Return New ApplicationPoolCollection(AppHost.Section(POOLS), AppHost)
             End Get
         End Property
 
@@ -445,12 +450,7 @@ Namespace Microsoft.Web.Administration
 
         Public ReadOnly Property ProcessModel As ApplicationPoolProcessModel
             Get
-                Dim element = Me.Element.Element("processModel")
-                If element Is Nothing Then
-                    element = New XElement("processModel")
-                    Me.Element.Add(element)
-                End If
-                Return New ApplicationPoolProcessModel(element, File)
+                Return New ApplicationPoolProcessModel(ConfigFile.Child(Element, "processModel"), File)
             End Get
         End Property
 
@@ -479,11 +479,10 @@ Namespace Microsoft.Web.Administration
         ''' </summary>
         Private Sub SaveState(value As ObjectState)
             Me("state") = value.ToString()
-            Dim saved = XDocument.Load(File.Path)
-            Dim pool = saved.Root.Element("system.applicationHost").Element("applicationPools").Elements("add").
-                First(Function(x) String.Equals(CStr(x.Attribute("name")), Name, StringComparison.OrdinalIgnoreCase))
-            pool.SetAttributeValue("state", value.ToString())
-            saved.Save(File.Path)
+            Dim saved As New ConfigFile(File.Server, File.Path, XDocument.Load(File.Path))
+            Dim pools As New ApplicationPoolCollection(saved.Section(ServerManager.POOLS), saved)
+            pools(Name)("state") = value.ToString()
+            saved.Save()
         End Sub
 
     End Class
