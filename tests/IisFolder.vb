@@ -52,14 +52,13 @@ Friend NotInheritable Class IisFolder
     Friend Function ReadApp(appPath As String) As WebApp
         Using server As New ServerManager()
             Dim app = server.Sites(SITE).Applications(appPath)
-            Return New WebApp(app, ReadPool(app.ApplicationPoolName))
+            Return New WebApp(app, New WebAppPool(server.ApplicationPools(app.ApplicationPoolName)))
         End Using
     End Function
 
     Friend Function ReadPool(name As String) As WebAppPool
         Using server As New ServerManager()
-            Dim pool = server.ApplicationPools(name)
-            Return If(pool Is Nothing, Nothing, New WebAppPool(pool))
+            Return New WebAppPool(server.ApplicationPools(name))
         End Using
     End Function
 
