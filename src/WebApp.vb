@@ -181,10 +181,10 @@ Public NotInheritable Class WebApp
             GetWebConfiguration().
             GetSection("connectionStrings").GetCollection()
 
-        ' An entry named "pddb" must already exist in the application's configuration, because
-        ' First throws when none is found.
+        ' An "add" entry named "pddb" must already exist in the application's configuration,
+        ' because First throws when none is found.
         Dim attr As ConfigurationAttribute = constrs.
-            First(Function(e) e.GetAttribute("name").Value.Equals("pddb")).
+            First(Function(e) e.ElementTagName.Equals("add") AndAlso e.GetAttribute("name").Value.Equals("pddb")).
             GetAttribute("connectionString")
 
         If attr IsNot Nothing Then

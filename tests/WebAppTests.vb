@@ -57,7 +57,8 @@ Public Class WebAppTests
     <Fact>
     Public Sub UpgradeWritesConnectionStringAndStopsAndStartsPool()
         Using iis As New IisFolder()
-            Dim folder = iis.AppFolder("pd", IisFolder.Pddb("Data Source=old;Initial Catalog=pd"), IisFolder.AuthType("Windows"))
+            ' A clear entry, which has no name, comes before the application's own.
+            Dim folder = iis.AppFolder("pd", <connectionStrings><clear/><add name="pddb" connectionString="Data Source=old;Initial Catalog=pd"/></connectionStrings>, IisFolder.AuthType("Windows"))
             WebAppPool.Create("pd")
             WebApp.Create(IisFolder.SITE, "pd", folder, "pd", "Data Source=old;Initial Catalog=pd")
 
