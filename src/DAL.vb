@@ -13,12 +13,12 @@ Friend NotInheritable Class DAL
     ''' <summary>Initialize for table access using Windows authentication.</summary>
     Friend Sub New(ByVal server As String, ByVal database As String)
         ' Integrated Security signs in as the Windows account running the process.
-        ConnectionString = $"Server={server}; Database={database}; Integrated Security=True"
+        ConnectionString = New SqlConnectionStringBuilder With {.DataSource = server, .InitialCatalog = database, .IntegratedSecurity = True}.ToString()
     End Sub
 
     ''' <summary>Initialize for table access using SQL authentication.</summary>
     Friend Sub New(ByVal server As String, ByVal database As String, ByVal username As String, ByVal password As String)
-        ConnectionString = $"Server={server}; Database={database}; User ID={username}; Password={password}"
+        ConnectionString = New SqlConnectionStringBuilder With {.DataSource = server, .InitialCatalog = database, .UserID = username, .Password = password}.ToString()
     End Sub
 
     ''' <summary>Execute non-query command.</summary>
@@ -59,12 +59,12 @@ Friend NotInheritable Class DAL
     ''' <param name="args">Optional query parameters.</param>
     Friend Function QueryBoolean(ByVal sql As String, ByVal ParamArray args() As SqlParameter) As Boolean
         ' No row or NULL gives False. Otherwise the value must convert to an integer, and only 1
-        ' gives True.
+        ' gives True; a bit column's True converts to 1.
         Dim result = ExecuteScalar(sql, args)
         If result Is Nothing Then
             Return False
         End If
-        Return CInt(result) = 1
+        Return Convert.ToInt32(result) = 1
     End Function
 
     ''' <summary>Create SqlCommand.</summary>
