@@ -29,10 +29,10 @@ Friend NotInheritable Class PDDBX
 
     ' Builds, for example: "/sv=SQL01" "/db=PD" /install /nologo /q, with "/un=..." "/pw=..."
     ' inserted before the mode when SQL authentication is used.
-    args = String.Format("""/sv={0}"" ""/db={1}""", Me.Database.Server, Me.Database.Database)
+    args = String.Format("""/sv={0}"" ""/db={1}""", Escape(Me.Database.Server), Escape(Me.Database.Database))
 
     If Me.Database.DBX_SqlAuth Then
-      args = String.Format("{0} ""/un={1}"" ""/pw={2}""", args, Me.Database.DBX_Username, Me.Database.DBX_Password)
+      args = String.Format("{0} ""/un={1}"" ""/pw={2}""", args, Escape(Me.Database.DBX_Username), Escape(Me.Database.DBX_Password))
     End If
 
     If install Then

@@ -14,12 +14,12 @@ Friend NotInheritable Class PDSEC
   Friend Function AddAdmin() As Boolean
     Dim args As String = "add user"
 
-    args = String.Format("{0} ""{1}""", args, Me.Application.AdminUsername)
-    args = String.Format("{0} ""{1}""", args, Me.Application.AdminEmail)
+    args = String.Format("{0} ""{1}""", args, Escape(Me.Application.AdminUsername))
+    args = String.Format("{0} ""{1}""", args, Escape(Me.Application.AdminEmail))
     If Me.Application.IsLocalAuth Then
-      args = String.Format("{0} ""/password={1}""", args, Me.Application.AdminPassword)
+      args = String.Format("{0} ""/password={1}""", args, Escape(Me.Application.AdminPassword))
     End If
-    args = String.Format("{0} ""/db={1}""", args, Me.Database.Database)
+    args = String.Format("{0} ""/db={1}""", args, Escape(Me.Database.Database))
     args = String.Format("{0} /admin", args)
     args = String.Format("{0} /nologo", args)
     args = String.Format("{0} /q", args)
@@ -36,7 +36,7 @@ Friend NotInheritable Class PDSEC
     If Me.Database.DBX_Windows_RunAs Then
       ' The database pass runs first, under the DBX account. The application pass runs only if
       ' it succeeds, as the current user.
-      Return SetAuthMode(False) AndAlso SetAuthMode(True)
+      Return SetAuthMode(True) AndAlso SetAuthMode(False)
     Else
       Return SetAuthMode(Nothing)
     End If
@@ -54,7 +54,7 @@ Friend NotInheritable Class PDSEC
     Dim args As String = String.Format("set auth {0}", authMode)
 
     If Not dbOnly.HasValue OrElse dbOnly.Value Then
-      args = String.Format("{0} ""/db={1}""", args, Me.Database.Database)
+      args = String.Format("{0} ""/db={1}""", args, Escape(Me.Database.Database))
       If dbOnly.HasValue Then
         args = String.Format("{0} /dbonly", args)
       End If
@@ -72,10 +72,10 @@ Friend NotInheritable Class PDSEC
         ' Port, username and password are sent only when a proxy URL is set, and then even when
         ' they are empty.
         If Not String.IsNullOrWhiteSpace(Me.Application.ProxyURL) Then
-          args = String.Format("{0} ""/proxy-url={1}""", args, Me.Application.ProxyURL)
+          args = String.Format("{0} ""/proxy-url={1}""", args, Escape(Me.Application.ProxyURL))
           args = String.Format("{0} ""/proxy-port={1}""", args, Me.Application.ProxyPort)
-          args = String.Format("{0} ""/proxy-username={1}""", args, Me.Application.ProxyUsername)
-          args = String.Format("{0} ""/proxy-password={1}""", args, Me.Application.ProxyPassword)
+          args = String.Format("{0} ""/proxy-username={1}""", args, Escape(Me.Application.ProxyUsername))
+          args = String.Format("{0} ""/proxy-password={1}""", args, Escape(Me.Application.ProxyPassword))
         End If
       End If
       If dbOnly.HasValue Then

@@ -69,6 +69,15 @@ Friend MustInherit Class ToolBase
 
 #Region " Tool Functions "
 
+  ''' <summary>
+  ''' Escapes a value for a quoted argument, so that a quote or a trailing backslash in it does not
+  ''' end the argument: a"b\ becomes a\"b\\ between the quotes.
+  ''' </summary>
+  Protected Shared Function Escape(value As String) As String
+    value = System.Text.RegularExpressions.Regex.Replace(If(value, String.Empty), "(\\*)""", "$1$1\""")
+    Return System.Text.RegularExpressions.Regex.Replace(value, "(\\+)\z", "$1$1")
+  End Function
+
   Protected Sub ExtractTool()
     ' An existing folder is reused without checking its contents, so the zip is not extracted
     ' again.
