@@ -47,8 +47,8 @@ Public Class App
     Private Sub UnhandledException(sender As Object, e As DispatcherUnhandledExceptionEventArgs)
         LogError(e.Exception)
         MessageBox.Show($"Unhandled Exception: {e.Exception.Message}", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
-        ' Ends the process at once with exit code 0.
-        Environment.Exit(0)
+        ' Ends the process at once with exit code 1, so that a caller sees the failure.
+        Environment.Exit(1)
     End Sub
 
 End Class
