@@ -13,6 +13,7 @@ Namespace Microsoft.WindowsAPICodePack.Dialogs
     End Enum
 
     Public Class CommonOpenFileDialog
+        Implements IDisposable
 
         Public Property InitialDirectory As String
         Public Property Title As String
@@ -34,6 +35,12 @@ Namespace Microsoft.WindowsAPICodePack.Dialogs
                 Return CommonFileDialogResult.Ok
             End Using
         End Function
+
+        ''' <summary>
+        ''' Holds nothing: ShowDialog releases its dialog when it closes.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
 
     End Class
 

@@ -276,22 +276,23 @@ Public Class Wizard
         e.Handled = True
     End Sub
     Private Sub SelectFolderClick(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim dialog As New CommonOpenFileDialog()
-        If (Not String.IsNullOrWhiteSpace(Setup.Application.BasePath)) Then
-            dialog.InitialDirectory = Setup.Application.BasePath
-        Else
-            ' When no path is set yet, browsing starts in the public Documents folder.
-            dialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)
-        End If
-        dialog.Title = "Destination Folder"
-        dialog.EnsureFileExists = True
-        dialog.EnsurePathExists = True
-        dialog.EnsureValidNames = True
-        dialog.IsFolderPicker = True
-        dialog.Multiselect = False
-        If (dialog.ShowDialog() = CommonFileDialogResult.Ok) Then
-            Setup.Application.BasePath = dialog.FileName
-        End If
+        Using dialog As New CommonOpenFileDialog()
+            If (Not String.IsNullOrWhiteSpace(Setup.Application.BasePath)) Then
+                dialog.InitialDirectory = Setup.Application.BasePath
+            Else
+                ' When no path is set yet, browsing starts in the public Documents folder.
+                dialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)
+            End If
+            dialog.Title = "Destination Folder"
+            dialog.EnsureFileExists = True
+            dialog.EnsurePathExists = True
+            dialog.EnsureValidNames = True
+            dialog.IsFolderPicker = True
+            dialog.Multiselect = False
+            If (dialog.ShowDialog() = CommonFileDialogResult.Ok) Then
+                Setup.Application.BasePath = dialog.FileName
+            End If
+        End Using
     End Sub
 
     Private Sub ToggleMode(ByVal sender As Object, ByVal e As RoutedEventArgs)
