@@ -300,9 +300,8 @@ Public Class Wizard
     End Sub
     Private Sub WindowClosing(ByVal sender As Object, ByVal e As CancelEventArgs)
         Dim page = GetPage()
-        ' 13 is the index of the Progress tab in the XAML order, so every earlier page asks for
-        ' confirmation before closing.
-        If (CInt(page) < 13) Then
+        ' Every page before the Execute (Progress) tab asks for confirmation before closing.
+        If (page < WizardPage.Execute) Then
             If (MessageBox.Show("Are you sure you want to exit?", "Exit Setup", MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes) Then
                 e.Cancel = True
             End If
