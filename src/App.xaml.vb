@@ -9,14 +9,14 @@ Public Class App
     Public Shared Function GetVersion() As Version
         Dim info As FileVersionInfo = FileVersionInfo.GetVersionInfo(GetType(App).Assembly.Location)
         Dim build_version As Version
-        Dim current_version As Version
+        Dim base_version As Version
 
 
         build_version = New Version(info.FileVersion)
 
         ' Make sure the build was greater than the base version
-        current_version = GetBaseVersion()
-        If build_version <= current_version Then build_version = current_version
+        base_version = GetBaseVersion()
+        If build_version <= base_version Then build_version = base_version
 
         Return build_version
     End Function
@@ -34,9 +34,9 @@ Public Class App
     Private Shared Function GetBaseVersion() As Version
         Dim app_assembly As Reflection.Assembly = GetType(App).Assembly
 
-        For Each attri As AssemblyMetadataAttribute In app_assembly.GetCustomAttributes(Of AssemblyMetadataAttribute)()
-            If String.Equals(attri.Key, "BaseVersion", StringComparison.OrdinalIgnoreCase) Then
-                Return New Version(attri.Value)
+        For Each attr As AssemblyMetadataAttribute In app_assembly.GetCustomAttributes(Of AssemblyMetadataAttribute)()
+            If String.Equals(attr.Key, "BaseVersion", StringComparison.OrdinalIgnoreCase) Then
+                Return New Version(attr.Value)
             End If
         Next
 

@@ -279,16 +279,16 @@ Public NotInheritable Class DatabaseInstaller
         'enumerate the servers
         Dim names As DataTable = SqlDataSourceEnumerator.Instance.GetDataSources()
 
-        Dim col1 As DataColumn = names.Columns("ServerName")
-        Dim col2 As DataColumn = names.Columns("InstanceName")
-        Dim col3 As DataColumn = names.Columns("Version")
+        Dim serverNameCol As DataColumn = names.Columns("ServerName")
+        Dim instanceCol As DataColumn = names.Columns("InstanceName")
+        Dim versionCol As DataColumn = names.Columns("Version")
 
         For Each row As DataRow In names.Rows
 
-            Dim serverName As String = row(col1).ToString()
-            Dim instance As String = row(col2).ToString()
+            Dim serverName As String = row(serverNameCol).ToString()
+            Dim instance As String = row(instanceCol).ToString()
 
-            Dim version As String = row(col3).ToString()
+            Dim version As String = row(versionCol).ToString()
 
             ' Rows without a version are kept. Otherwise only major version 11 or later is listed:
             ' "10.50.1600.1" is dropped and "11.0.2100.60" is kept.

@@ -82,9 +82,9 @@ Friend MustInherit Class ToolBase
     ' An existing folder is reused without checking its contents, so the zip is not extracted
     ' again.
     If Not System.IO.Directory.Exists(Me.ToolPath) Then
-      Dim setup_tool = Me.ToolPath & ".zip"
+      Dim zipPath = Me.ToolPath & ".zip"
       System.IO.Directory.CreateDirectory(Me.ToolPath)
-      ZipFile.ExtractToDirectory(setup_tool, Me.ToolPath)
+      ZipFile.ExtractToDirectory(zipPath, Me.ToolPath)
     End If
   End Sub
 
