@@ -11,8 +11,7 @@ Public NotInheritable Class Setup
         _Application = New ApplicationInstaller(Me)
         ' Each installer keeps this Setup so it can reach the wizard and the other parts.
         _Database = New DatabaseInstaller(Me)
-        Dim version As Version = App.GetVersion()
-        _ProductVersion = $"LorroZa v{version}"
+        _ProductVersion = $"LorroZa v{App.GetVersion()}"
 
     End Sub
 

@@ -2,7 +2,7 @@
 ''' Members take values in declaration order, so inserting one renumbers every member after it.
 ''' </summary>
 Enum WizardPage
-    [Options]
+    Options
 
     Install_Application
     Install_Application_Pool
